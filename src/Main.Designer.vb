@@ -70,6 +70,7 @@ Partial Class Main
         Me.dgvAvailableJobs.Location = New System.Drawing.Point(12, 71)
         Me.dgvAvailableJobs.Name = "dgvAvailableJobs"
         Me.dgvAvailableJobs.ReadOnly = True
+        Me.dgvAvailableJobs.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
         Me.dgvAvailableJobs.Size = New System.Drawing.Size(813, 229)
         Me.dgvAvailableJobs.TabIndex = 3
         '

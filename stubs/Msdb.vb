@@ -144,7 +144,7 @@ Public Class Msdb
                 Dim name = o.Groups(2).Value
                 rows.Add({o.Groups(1).Value, If(Procedures.ContainsKey(name) AndAlso CanExecute(s, name), Procedures(name), 0)})
             Next
-            If text.Contains("SELECT 'ControlPermissions',(SELECT COUNT(1) FROM sys.fn_my_permissions('dbo.sysjobs','OBJECT') p WHERE p.permission_name='CONTROL')") Then rows.Add({"ControlPermissions", If(IsSysadmin(s), 1, 0)})
+            If text.Contains("SELECT 'ControlPermissions',(SELECT COUNT(1)FROM sys.fn_my_permissions('dbo.sysjobs','OBJECT')p WHERE p.permission_name='CONTROL')") Then rows.Add({"ControlPermissions", If(IsSysadmin(s), 1, 0)})
             result.ResultSet({{"ObjectName", "nvarchar"}, {"ObjectID", "int"}}, rows)
             Return True
         End If
