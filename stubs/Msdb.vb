@@ -177,7 +177,7 @@ Public Class Msdb
     End Function
 
     Private Sub Statement(s As Session, text As String, parameters As Dictionary(Of String, Object), result As TokenWriter)
-        Dim m = Regex.Match(text, "^IF OBJECT_ID\('dbo\.(\w+)'\) IS NOT NULL DROP (TABLE|PROCEDURE) dbo\.(\w+)$")
+        Dim m = Regex.Match(text, "^IF OBJECT_ID\('dbo\.(\w+)'\)IS NOT NULL DROP (TABLE|PROCEDURE) dbo\.(\w+)$")
         If m.Success Then
             Dim name = m.Groups(3).Value, isTable = m.Groups(2).Value = "TABLE"
             If Not (Tables.ContainsKey(m.Groups(1).Value) OrElse Procedures.ContainsKey(m.Groups(1).Value)) Then Return
