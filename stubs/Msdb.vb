@@ -348,7 +348,7 @@ Public Class Msdb
         Else
             If Not j.Running Then Throw New SqlError(22022, 16, "SQLServerAgent Error: Request to stop job " & j.Name & " (from User " & s.Login & ") refused because the job is not currently running.")
             j.Canceled = True
-            If j.Process IsNot Nothing Then Process.Start("kill", "-KILL -" & j.Process.Id).WaitForExit()
+            If j.Process IsNot Nothing Then Process.Start("kill", "-KILL -- -" & j.Process.Id).WaitForExit()
             result.Message(22022, 1, 0, "Job '" & j.Name & "' stopped successfully.")
         End If
     End Sub

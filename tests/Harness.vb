@@ -100,8 +100,12 @@ Public Class Harness
         control.Invoke(action)
     End Sub
 
-    ''' <summary>Clicks as a user does; the click's handler may wait on a prompt, so the test does not wait for it.</summary>
+    ''' <summary>
+    ''' Clicks as a user does, once no prompt holds the form; the click's handler may wait on a prompt
+    ''' of its own, so the test does not wait for it.
+    ''' </summary>
     Public Shared Sub Click(button As Button)
+        WaitFor(Function() OnUi(button, Function() button.CanSelect), button.Name & " to take a click")
         button.BeginInvoke(New Action(AddressOf button.PerformClick))
     End Sub
 
@@ -114,7 +118,10 @@ Public Class Harness
     Public Sub Dispose() Implements IDisposable.Dispose
         answering = False
         For Each f In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
-            If f.IsHandleCreated Then f.Invoke(New Action(AddressOf f.Close))
+            Try
+                f.Invoke(New Action(AddressOf f.Close))
+            Catch ex As InvalidOperationException
+            End Try
         Next
         listener.Stop()
     End Sub

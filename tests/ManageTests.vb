@@ -74,6 +74,7 @@ Public Class ManageTests
             Harness.OnUi(clerks, Sub() clerks.dgvAvailableJobs.CurrentCell = clerks.dgvAvailableJobs.Rows(1).Cells(1))
             Harness.Click(clerks.btnStartJob)
             Harness.WaitFor(Function() h.Msdb.Tables("sysjobs_ZENNOLIN_log").Rows.Any(Function(r) r("ActionBy").ToString() = "STANDIN\clerk"), "the clerk's start")
+            Harness.WaitFor(Function() Harness.OnUi(clerks, Function() clerks.txtActionLog.Text.Contains("Monitoring thread shutting down.")), "the clerk's job to end")
 
             Harness.SignIn("dba")
             MoveWith(mu.lstJC, "STANDIN\clerk", mu.btnRemove)
