@@ -7,7 +7,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' Hosts the SQL Server stand-in on a free loopback port, signs in as one of its Windows logins,
-''' runs the program's forms on a UI thread of their own, and answers the program's MsgBox prompts
+''' runs the program's forms on a UI thread, and answers the program's MsgBox prompts
 ''' (Yes, No or OK), keeping each prompt's text.
 ''' </summary>
 Public Class Harness
@@ -62,15 +62,34 @@ Public Class Harness
         End While
     End Sub
 
-    ''' <summary>Starts a form on its own UI thread, as the program runs it, and waits until it is shown.</summary>
+    ''' <summary>
+    ''' One UI thread serves every test's forms, as one program's forms share one thread: Mono's X11
+    ''' driver can hang in ProcessGraphicsExpose when several threads pump the same display.
+    ''' </summary>
+    Private Shared ReadOnly ui As Control = StartUi()
+
+    Private Shared Function StartUi() As Control
+        Dim marshal As Control = Nothing
+        Dim thread As New Thread(Sub()
+                                     marshal = New Control()
+                                     marshal.CreateControl()
+                                     Dim handle = marshal.Handle
+                                     AddHandler Application.ThreadException, Sub(sender, e) Console.WriteLine(e.Exception)
+                                     Application.Run()
+                                 End Sub) With {.IsBackground = True}
+        thread.SetApartmentState(ApartmentState.STA)
+        thread.Start()
+        WaitFor(Function() marshal IsNot Nothing AndAlso marshal.IsHandleCreated, "the UI thread")
+        Return marshal
+    End Function
+
+    ''' <summary>Shows a form on the UI thread, as the program shows it, and waits until it is shown.</summary>
     Public Function Show(Of T As Form)(create As Func(Of T)) As T
         Dim form As T = Nothing
-        Dim ui As New Thread(Sub()
-                                 form = create()
-                                 Application.Run(form)
-                             End Sub) With {.IsBackground = True}
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
+        ui.BeginInvoke(Sub()
+                           form = create()
+                           form.Show()
+                       End Sub)
         WaitFor(Function() form IsNot Nothing AndAlso form.IsHandleCreated AndAlso form.Visible, "the form to show")
         Return form
     End Function

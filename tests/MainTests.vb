@@ -30,7 +30,7 @@ Public Class MainTests
             Try
                 Dim main = h.Show(Function() New Main)
                 Harness.WaitFor(Function() h.Prompted("Server name has not been specified in the application settings."), "the prompt")
-                Assert.True(Harness.OnUi(main, Function() main.txtServerName.Visible AndAlso main.lblServerName.Visible AndAlso main.btnServerSave.Visible))
+                Harness.WaitFor(Function() Harness.OnUi(main, Function() main.txtServerName.Visible AndAlso main.lblServerName.Visible AndAlso main.btnServerSave.Visible), "the server name box")
                 Threading.Thread.Sleep(1000)
                 Assert.DoesNotContain("Connect", Log(main).Replace("Connecting...", ""))
             Finally
@@ -43,7 +43,8 @@ Public Class MainTests
     Public Sub SysadminConnectsAndCreatesMissingSupportObjects()
         Using h As New Harness("dba", AddressOf Harness.WithoutSupportObjects)
             Dim main = h.Show(Function() New Main)
-            Harness.WaitFor(Function() Log(main).Contains("Required objects have been created in MSDB."), "the support objects")
+            Harness.WaitFor(Function() Log(main).Contains("Status of jobs updated."), "the start-up to end")
+            Assert.Contains("Required objects have been created in MSDB.", Log(main))
             Assert.True(h.Prompted("Support objects were not detected in MSDB."))
             Assert.True(h.Prompted("agent_job_control_ZENNOLIN database role"))
             Assert.Contains("Running in Administrator View", Log(main))

@@ -51,7 +51,7 @@ Public Class ProcessTests
     Public Sub SaveStoresTheServerAndStartsANewCopy()
         Using h As New Harness()
             Dim settings = Path.Combine(Path.GetTempPath(), "save-" & Guid.NewGuid().ToString())
-            Dim window As String = Nothing
+            Dim window As String = Nothing, others = Copies()
             Dim program = Launch(settings, window)
             ClickAt(window, 100, 40, 2)
             Threading.Thread.Sleep(1000)
@@ -61,7 +61,7 @@ Public Class ProcessTests
             Assert.True(program.WaitForExit(15000))
             Dim saved = Directory.GetFiles(settings, "user.config", SearchOption.AllDirectories).Single()
             Assert.Contains("<value>localhost," & h.Port & "</value>", File.ReadAllText(saved))
-            Dim restarted = Copies()
+            Dim restarted = Copies().Except(others).ToArray()
             Try
                 Assert.NotEmpty(restarted)
                 Xdotool("search --sync --onlyvisible --name ""^ZENNOLIN SQL Server Job Control v""")
