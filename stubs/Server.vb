@@ -21,9 +21,6 @@ Public Class TokenWriter
     Public ReadOnly Data As New MemoryStream
     Private ReadOnly w As New BinaryWriter(Data, Encoding.Unicode)
 
-    Public Sub UsVarChar(s As String)
-        w.Write(CShort(s.Length)) : w.Write(Encoding.Unicode.GetBytes(s))
-    End Sub
     Public Sub BVarChar(s As String)
         w.Write(CByte(s.Length)) : w.Write(Encoding.Unicode.GetBytes(s))
     End Sub
