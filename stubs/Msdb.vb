@@ -210,7 +210,7 @@ Public Class Msdb
         If m.Success Then
             Demand(s, "INSERT", m.Groups(1).Value)
             Dim t = TableOf(m.Groups(1).Value)
-            Dim row = Insert(t, m.Groups(2).Value.Split(","c), m.Groups(3).Value.Split(","c).Select(Function(v) If(v.StartsWith("@"), Value(parameters, v.Substring(1)), If(v.StartsWith("'"), v.Trim("'"c), CObj(CInt(v))))).ToArray())
+            Insert(t, m.Groups(2).Value.Split(","c), m.Groups(3).Value.Split(","c).Select(Function(v) If(v.StartsWith("@"), Value(parameters, v.Substring(1)), If(v.StartsWith("'"), v.Trim("'"c), CObj(CInt(v))))).ToArray())
             result.Done(&H11, 1)
             Return
         End If

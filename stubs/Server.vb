@@ -204,7 +204,7 @@ Public Class Session
                         Case 6 : result.Done(&H20, 0)
                         Case Else : Throw New SqlError(50000, 16, "The stand-in does not take TDS packets of type " & type & ".")
                     End Select
-                    result.Done(0, 0)
+                    If type <> 6 Then result.Done(0, 0)
                 Catch ex As SqlError
                     result.Message(ex.Number, ex.State, ex.Class, ex.Message)
                     result.Done(2, 0)
