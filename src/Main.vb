@@ -249,6 +249,15 @@ Public Class Main
     Private mj As ManageJobs
 
 
+    ' Mono does not raise HelpRequested for F1 (on Windows the window system does), so Main raises it.
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
+        If keyData = Keys.F1 Then
+            OnHelpRequested(New HelpEventArgs(MousePosition))
+            Return True
+        End If
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
+
     Private Sub Main_HelpRequested(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs) Handles Me.HelpRequested
         Dim sHelp As String = "The ZENNOLIN SQL Server Job Control app provides users who are not a member of " & vbCrLf _
             & "the DBA Group with the ability to start and stop SQL Server Agent Jobs." & vbCrLf _

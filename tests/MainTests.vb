@@ -153,10 +153,10 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub HelpShowsTheHelpText()
+    Public Sub F1ShowsTheHelpText()
         Using h As New Harness()
             Dim main = Started(h)
-            main.BeginInvoke(Sub() GetType(Control).GetMethod("OnHelpRequested", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {New HelpEventArgs(Drawing.Point.Empty)}))
+            main.BeginInvoke(Sub() main.PreProcessMessage(Message.Create(main.Handle, &H100, New IntPtr(Keys.F1), IntPtr.Zero)))
             Harness.WaitFor(Function() h.Prompted("with the ability to start and stop SQL Server Agent Jobs."), "the help text")
         End Using
     End Sub
