@@ -2,22 +2,22 @@ Imports SQLServerJobs
 
 Public Class MainTests
 
-    Private Shared Function Log(main As Main) As String
+    Friend Shared Function Log(main As Main) As String
         Return Harness.OnUi(main, Function() main.txtActionLog.Text)
     End Function
 
-    Private Shared Function Grid(main As Main, column As Integer) As String()
+    Friend Shared Function Grid(main As Main, column As Integer) As String()
         Return Harness.OnUi(main, Function() main.dgvAvailableJobs.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(column).Value)).ToArray())
     End Function
 
-    Private Shared Function Started(h As Harness) As Main
+    Friend Shared Function Started(h As Harness) As Main
         Dim main = h.Show(Function() New Main)
         Harness.WaitFor(Function() Log(main).Contains("Status of jobs updated."), "the job list")
         Return main
     End Function
 
     ''' <summary>Selects the job's row as a click on it does, then clicks the button.</summary>
-    Private Shared Sub ClickForJob(main As Main, job As String, button As Button)
+    Friend Shared Sub ClickForJob(main As Main, job As String, button As Button)
         Harness.OnUi(main, Sub() main.dgvAvailableJobs.CurrentCell = main.dgvAvailableJobs.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells(1).Value.ToString() = job).Cells(1))
         Harness.Click(button)
     End Sub

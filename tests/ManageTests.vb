@@ -12,40 +12,33 @@ Public Class ManageTests
         Harness.Click(button)
     End Sub
 
-    Private Shared Function Opened(Of T As Form)(h As Harness, button As Func(Of Main, Button), ByRef main As Main) As T
-        Dim m = h.Show(Function() New Main)
-        Harness.WaitFor(Function() Harness.OnUi(m, Function() m.txtActionLog.Text.Contains("Status of jobs updated.")), "the job list")
-        Harness.Click(button(m))
-        main = m
-        Return Harness.Find(Of T)()
-    End Function
-
     <Fact>
     Public Sub ManageJobsMovesJobsInAndOutOfMainsGrid()
         Using h As New Harness()
-            Dim main As Main = Nothing
-            Dim mj = Opened(Of ManageJobs)(h, Function(m) m.btnManageJobs, main)
+            Dim main = MainTests.Started(h)
+            Harness.Click(main.btnManageJobs)
+            Dim mj = Harness.Find(Of ManageJobs)()
             MoveWith(mj.lstMSDB, "Rebuild Indexes", mj.btnAdd)
             Harness.WaitFor(Function() Items(mj.lstJC).Contains("Rebuild Indexes"), "the managed job")
             Assert.DoesNotContain("Rebuild Indexes", Items(mj.lstMSDB))
             Harness.Click(mj.btnDone)
-            Dim grid = Function() Harness.OnUi(main, Function() main.dgvAvailableJobs.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(1).Value.ToString()).ToArray())
-            Harness.WaitFor(Function() grid().Contains("Rebuild Indexes"), "the job in Main's grid")
+            Harness.WaitFor(Function() MainTests.Grid(main, 1).Contains("Rebuild Indexes"), "the job in Main's grid")
 
             Harness.Click(main.btnManageJobs)
             mj = Harness.Find(Of ManageJobs)()
             MoveWith(mj.lstJC, "Rebuild Indexes", mj.btnRemove)
             Harness.WaitFor(Function() Items(mj.lstMSDB).Contains("Rebuild Indexes"), "the job back in SQL Server Agent's list")
             Harness.Click(mj.btnDone)
-            Harness.WaitFor(Function() Not grid().Contains("Rebuild Indexes"), "the job to leave Main's grid")
+            Harness.WaitFor(Function() Not MainTests.Grid(main, 1).Contains("Rebuild Indexes"), "the job to leave Main's grid")
         End Using
     End Sub
 
     <Fact>
     Public Sub AddWithNothingSelectedOnlyReloads()
         Using h As New Harness()
-            Dim main As Main = Nothing
-            Dim mj = Opened(Of ManageJobs)(h, Function(m) m.btnManageJobs, main)
+            Dim main = MainTests.Started(h)
+            Harness.Click(main.btnManageJobs)
+            Dim mj = Harness.Find(Of ManageJobs)()
             Harness.WaitFor(Function() Items(mj.lstMSDB).Length = 1, "the lists")
             Harness.OnUi(mj.lstMSDB, Sub() mj.lstMSDB.SelectedIndex = -1)
             Harness.Click(mj.btnAdd)
@@ -61,27 +54,26 @@ Public Class ManageTests
     <InlineData("11.0.2100.60")>
     Public Sub ManageUsersGrantsAndTakesBackJobControl(version As String)
         Using h As New Harness("dba", Sub(m) m.Version = version)
-            Dim main As Main = Nothing
-            Dim mu = Opened(Of ManageUsers)(h, Function(m) m.btnManageUsers, main)
+            Dim main = MainTests.Started(h)
+            Harness.Click(main.btnManageUsers)
+            Dim mu = Harness.Find(Of ManageUsers)()
             MoveWith(mu.lstMSDB, "STANDIN\clerk", mu.btnAdd)
             Harness.WaitFor(Function() Items(mu.lstJC).Contains("STANDIN\clerk"), "the clerk among the job control users")
             Assert.Equal({"STANDIN\clerk", "STANDIN\operator"}, Items(mu.lstJC))
 
             ' The clerk's own copy of the program can now start a job.
             Harness.SignIn("clerk")
-            Dim clerks = h.Show(Function() New Main)
-            Harness.WaitFor(Function() Harness.OnUi(clerks, Function() clerks.txtActionLog.Text.Contains("Status of jobs updated.")), "the clerk's job list")
-            Harness.OnUi(clerks, Sub() clerks.dgvAvailableJobs.CurrentCell = clerks.dgvAvailableJobs.Rows(1).Cells(1))
-            Harness.Click(clerks.btnStartJob)
+            Dim clerks = MainTests.Started(h)
+            MainTests.ClickForJob(clerks, "Nightly Load", clerks.btnStartJob)
             Harness.WaitFor(Function() h.Msdb.Tables("sysjobs_ZENNOLIN_log").Rows.Any(Function(r) r("ActionBy").ToString() = "STANDIN\clerk"), "the clerk's start")
-            Harness.WaitFor(Function() Harness.OnUi(clerks, Function() clerks.txtActionLog.Text.Contains("Monitoring thread shutting down.")), "the clerk's job to end")
+            Harness.WaitFor(Function() MainTests.Log(clerks).Contains("Monitoring thread shutting down."), "the clerk's job to end")
 
             Harness.SignIn("dba")
             MoveWith(mu.lstJC, "STANDIN\clerk", mu.btnRemove)
             Harness.WaitFor(Function() Items(mu.lstMSDB).Contains("STANDIN\clerk"), "the clerk back among the principals")
             Harness.SignIn("clerk")
             Dim again = h.Show(Function() New Main)
-            Harness.WaitFor(Function() Harness.OnUi(again, Function() again.txtActionLog.Text.Contains("WARNING - SUPPORT OBJECTS NOT FOUND IN MSDB")), "the clerk to lose job control")
+            Harness.WaitFor(Function() MainTests.Log(again).Contains("WARNING - SUPPORT OBJECTS NOT FOUND IN MSDB"), "the clerk to lose job control")
             Assert.DoesNotContain(h.Prompts, Function(p) p.Contains("Exception"))
         End Using
     End Sub
