@@ -361,15 +361,13 @@ Public Class Main
                         Connected()
                     End If
                 End If
-            Catch ex As SqlException
+            Catch ex As SqlException When ex.Number = 18456
 
-                ' 18456 is SQL Server's login-failed error. It is the only SqlException number
-                ' that is reported here and marks the connection as failed.
-                If ex.Number = 18456 Then
-                    MsgBox("Cannot connect to " & sSQLServer & " - " & ex.Message, vbCritical)
-                    Failed()
+                ' 18456 is SQL Server's login-failed error, reported with its message alone. Every
+                ' other error, such as an unreachable server, is reported by the handler below.
+                MsgBox("Cannot connect to " & sSQLServer & " - " & ex.Message, vbCritical)
+                Failed()
 
-                End If
             Catch ex As Exception
                 MsgBox("An error occurred connecting to the SQL Server: " & .DataSource & vbCrLf & vbCrLf & ex.ToString, vbCritical)
                 Failed()
@@ -467,9 +465,8 @@ Public Class Main
             End If
 
             If Log Then
-                ' "hh" is the 12-hour clock and no AM/PM marker is written, so entries at 01:15
-                ' and 13:15 show the same time.
-                txtActionLog.AppendText(Format(DateTime.Now, "yyyy-MM-dd hh:mm:ss") & " - " & StatusText & vbCrLf)
+                ' "HH" is the 24-hour clock, so entries at 01:15 and 13:15 can be told apart.
+                txtActionLog.AppendText(Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " - " & StatusText & vbCrLf)
             End If
 
         End If
@@ -899,7 +896,7 @@ Public Class Main
             Me.Invoke(New UpdateJobStatusDelegate(AddressOf UpdateJobStatus), {JobID})
 
         Else
-            Dim iValue As Integer
+            Dim iValue As Integer = -1
             Dim iJobIndex As Integer
             For i As Integer = 0 To JobList.Jobs.Count - 1
                 If JobList.Jobs(i).JobID = JobID Then
@@ -907,6 +904,8 @@ Public Class Main
                     Exit For
                 End If
             Next
+            ' A job that a refresh has taken off the list is no longer shown, so nothing is updated.
+            If iValue = -1 Then Exit Sub
             iJobIndex = JobList.Jobs(iValue).Status.current_execution_status_enum
 
             m.WaitOne()
@@ -964,12 +963,18 @@ Public Class Main
 
 
                         Catch ex As SqlException
-                            ' Only SqlExceptions with class 16 and number 22022 are shown and
-                            ' logged here; other SqlExceptions produce no message and no log
-                            ' entry.
+                            ' Class 16, number 22022 is SQL Server Agent refusing the request, as
+                            ' for a job that is already running, which is still monitored below.
+                            ' Any other SqlException, such as an invalid job identifier or a
+                            ' permission error, means the job did not start, so it is shown and
+                            ' logged and nothing is monitored.
                             If ex.Class = 16 And ex.Number = 22022 Then
                                 MsgBox(ex.Message, vbExclamation)
                                 UpdateStatus(ex.Message)
+                            Else
+                                MsgBox(ex.Message, vbCritical)
+                                UpdateStatus(ex.Message)
+                                Return
                             End If
 
                         Catch ex As Exception
@@ -1835,15 +1840,15 @@ Public Class Main
 
     ''' <summary>
     ''' The connection string is built only in Main_Load, so a new server takes effect by starting a
-    ''' fresh copy of the executable and ending this one. Shell resolves the bare file name through
-    ''' the current directory and the search path.
+    ''' fresh copy of the executable and ending this one. The executable is named by its full path
+    ''' in the application folder, so the restart does not depend on the current directory.
     ''' </summary>
     Private Sub btnServerSave_Click(sender As Object, e As EventArgs) Handles btnServerSave.Click
 
         sSQLServer = txtServerName.Text
         My.Settings.JobServer = txtServerName.Text
         My.Settings.Save()
-        Dim sRestart As String = My.Application.Info.AssemblyName & ".exe"
+        Dim sRestart As String = IO.Path.Combine(My.Application.Info.DirectoryPath, My.Application.Info.AssemblyName & ".exe")
         Shell(sRestart, AppWinStyle.NormalFocus, False)
         End
 

@@ -53,8 +53,15 @@ Public Class ManageJobs
             Me.lstMSDB.DataSource = Nothing
             Me.lstJC.DataSource = Nothing
 
-            Me.MSDBJobList.Jobs = Me.GetListOfMSDBJobs()
-            Me.JCJobList.Jobs = Me.GetListOfJCJobs()
+            ' A failed query is shown here, on the UI thread; uncaught, Invoke would rethrow it on
+            ' tLoader and end the program. The lists are then left empty.
+            Try
+                Me.MSDBJobList.Jobs = Me.GetListOfMSDBJobs()
+                Me.JCJobList.Jobs = Me.GetListOfJCJobs()
+            Catch ex As Exception
+                MsgBox(ex.ToString, MsgBoxStyle.Critical)
+                Exit Sub
+            End Try
 
             ' DisplayMember and ValueMember make SelectedValue the job's Guid, which the add and
             ' remove handlers pass as @JobID.

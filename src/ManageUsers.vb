@@ -41,8 +41,15 @@ Public Class ManageUsers
         lstMSDB.DataSource = Nothing
         lstJC.DataSource = Nothing
 
-        MSDBUsers.Users = Me.GetListOfUsersFromDB
-        JCUsers.Users = Me.GetListOfUsersFromDB("agent_job_control_ZENNOLIN")
+        ' A failed query is shown here; uncaught, Invoke would rethrow it on tLoader and end the
+        ' program. The lists are then left empty.
+        Try
+            MSDBUsers.Users = Me.GetListOfUsersFromDB
+            JCUsers.Users = Me.GetListOfUsersFromDB("agent_job_control_ZENNOLIN")
+        Catch ex As Exception
+            MsgBox(ex.ToString, MsgBoxStyle.Critical)
+            Exit Sub
+        End Try
 
         ' ValueMember "Name" makes SelectedValue the principal name that btnAdd and btnRemove send
         ' to the server.

@@ -32,6 +32,11 @@ Public Class Harness
         t.Start()
     End Sub
 
+    ''' <summary>Takes no more connections, as a server that cannot be reached; open ones go on.</summary>
+    Public Sub StopListening()
+        listener.Stop()
+    End Sub
+
     Public Shared Sub SignIn(login As String)
         Dim file = Path.Combine(Path.GetTempPath(), "standin-" & login & ".ntlm")
         IO.File.WriteAllText(file, "STANDIN:" & login & ":secret")

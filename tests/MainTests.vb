@@ -68,11 +68,16 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub UnknownLoginCannotConnect()
+    Public Sub UnknownLoginOrUnreachableServerCannotConnect()
         Using h As New Harness("nobody")
             Dim main = h.Show(Function() New Main)
             Harness.WaitFor(Function() Log(main).Contains("Failed connecting to localhost," & h.Port), "the failure")
             Assert.True(h.Prompted("Cannot connect to localhost," & h.Port & " - Login failed for user 'STANDIN\nobody'."))
+
+            h.StopListening()
+            main = h.Show(Function() New Main)
+            Harness.WaitFor(Function() Log(main).Contains("Failed connecting to localhost," & h.Port), "the failure to reach the server", 90)
+            Assert.True(h.Prompted("An error occurred connecting to the SQL Server: localhost," & h.Port))
         End Using
     End Sub
 
@@ -87,7 +92,7 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub GridListsManagedJobsAndRefreshReloadsIt()
+    Public Sub GridListsManagedJobsAndRefusesThenDropsAJobTakenOffTheList()
         Using h As New Harness("operator")
             Dim main = Started(h)
             Assert.Equal({"Archive Logs", "Nightly Load", "Purge Temp", "Refresh Reports"}, Grid(main, 1))
@@ -97,6 +102,10 @@ Public Class MainTests
             SyncLock h.Msdb
                 h.Msdb.Tables("sysjobs_ZENNOLIN_filter").Rows.RemoveAt(0)
             End SyncLock
+            ClickForJob(main, "Nightly Load", main.btnStartJob)
+            Harness.WaitFor(Function() Log(main).Contains("is not a valid job identifier."), "the refused start")
+            Assert.True(h.Prompted("is not a valid job identifier."))
+            Assert.DoesNotContain("Monitoring thread starting.", Log(main))
             Harness.Click(main.btnRefresh)
             Harness.WaitFor(Function() Grid(main, 1).Length = 3, "the refreshed list")
             Assert.DoesNotContain("Nightly Load", Grid(main, 1))

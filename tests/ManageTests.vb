@@ -49,6 +49,19 @@ Public Class ManageTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ManageFormsReportAnUnreachableServer()
+        Using h As New Harness()
+            Dim main = MainTests.Started(h)
+            h.StopListening()
+            Harness.Click(main.btnManageJobs)
+            Harness.WaitFor(Function() h.Prompted("ManageJobs.GetListOfMSDBJobs"), "Manage Jobs' error", 90)
+            Harness.Click(Harness.Find(Of ManageJobs)().btnDone)
+            Harness.Click(main.btnManageUsers)
+            Harness.WaitFor(Function() h.Prompted("ManageUsers.GetListOfUsersFromDB"), "Manage Users' error", 90)
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("10.50.1600.1")>
     <InlineData("11.0.2100.60")>
