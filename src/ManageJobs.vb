@@ -35,7 +35,7 @@ Public Class ManageJobs
     ''' Loading is started from Load so the form is created before the UI-thread Invoke in LoadData
     ''' can run.
     ''' </summary>
-    Private Sub ManageUsers_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub ManageJobs_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Me.tLoader = New Thread(AddressOf Me.LoadData)
         Me.tLoader.Start()
     End Sub
