@@ -84,7 +84,6 @@ Public Class ManageJobs
         Dim myConnString As String
         Dim myCommand As SqlCommand
         Dim myReader As SqlDataReader
-        Dim thisReader As SqlDataReader
 
 
         myConnStringBuilder = New SqlConnectionStringBuilder
@@ -123,8 +122,7 @@ Public Class ManageJobs
                         "ORDER BY sj.name; "
                     myCommand.CommandText = CmdText
                     myReader = myCommand.ExecuteReader
-                    thisReader = myReader
-                    With thisReader
+                    With myReader
                         Do While .Read
                             ' Column order must match the SELECT: 0 is job_id, 1 is name.
                             jobList.Add(New clsJob(.GetGuid(0), .GetString(1)))
@@ -132,7 +130,6 @@ Public Class ManageJobs
 
                         .Close()
                     End With
-                    thisReader = Nothing
                 End If
 
                 myConnection.Close()
@@ -162,7 +159,6 @@ Public Class ManageJobs
         Dim myConnString As String
         Dim myCommand As SqlCommand
         Dim myReader As SqlDataReader
-        Dim thisReader As SqlDataReader
 
 
         myConnStringBuilder = New SqlConnectionStringBuilder
@@ -194,14 +190,12 @@ Public Class ManageJobs
                         "ORDER BY sj.name; "
                     myCommand.CommandText = CmdText
                     myReader = myCommand.ExecuteReader
-                    thisReader = myReader
-                    With thisReader
+                    With myReader
                         Do While .Read
                             jobList.Add(New clsJob(.GetGuid(0), .GetString(1)))
                         Loop
                         .Close()
                     End With
-                    thisReader = Nothing
                 End If
                 myConnection.Close()
             Finally
