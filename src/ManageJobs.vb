@@ -215,8 +215,7 @@ Public Class ManageJobs
     Private Sub btnAdd_Click(sender As System.Object, e As System.EventArgs) Handles btnAdd.Click
 
         ' With nothing selected no command runs, but the lists are still reloaded below.
-        If Me.lstMSDB.SelectedItem IsNot Nothing _
-        Then
+        If Me.lstMSDB.SelectedItem IsNot Nothing Then
             Dim CmdText As String
             Dim myConnStringBuilder As SqlConnectionStringBuilder
             Dim myConnection As SqlConnection
