@@ -75,7 +75,6 @@ Public Class ManageUsers
         Dim UserList As New List(Of clsUser)
 
         Dim strSQL As String
-        Dim strSQLFormat As String
         Dim strConnection As String
 
 
@@ -107,7 +106,7 @@ Public Class ManageUsers
                     sqlComm.Connection = sqlConn
 
                     If Role IsNot Nothing Then
-                        strSQLFormat = "" & _
+                        strSQL = "" & _
                                        "SELECT dpm.name " & vbCrLf & _
                                        "FROM sys.database_principals dpm " & vbCrLf & _
                                        "	INNER JOIN sys.database_role_members drm ON dpm.principal_id = drm.member_principal_id " & vbCrLf & _
@@ -120,7 +119,7 @@ Public Class ManageUsers
                                        "	) " & vbCrLf & _
                                        "ORDER BY dpm.name; "
                     Else
-                        strSQLFormat = "" & _
+                        strSQL = "" & _
                                        "SELECT dp.name " & vbCrLf & _
                                        "FROM sys.database_principals dp " & vbCrLf & _
                                        "WHERE dp.type_desc IN " & vbCrLf & _
@@ -137,8 +136,6 @@ Public Class ManageUsers
                                        "		) " & vbCrLf & _
                                        "ORDER BY dp.name; "
                     End If
-
-                    strSQL = strSQLFormat
 
                     sqlComm.CommandText = strSQL
 
@@ -178,7 +175,6 @@ Public Class ManageUsers
     Private Sub btnAdd_Click(sender As System.Object, e As System.EventArgs) Handles btnAdd.Click
         If lstMSDB.SelectedItem IsNot Nothing Then
             Dim strSQL As String
-            Dim strSQLFormat As String
             Dim strConnection As String
 
 
@@ -210,8 +206,7 @@ Public Class ManageUsers
                         ' and below, and the 0 returned when the version is unknown, use
                         ' sp_addrolemember, which accepts both names as parameters.
                         If GetServerVersion() <= 10 Then
-                            strSQLFormat = "EXEC sp_addrolemember @rolename = @Role, @membername = @Member;"
-                            strSQL = strSQLFormat
+                            strSQL = "EXEC sp_addrolemember @rolename = @Role, @membername = @Member;"
                             sqlComm.CommandText = strSQL
                             sqlComm.Parameters.Add(New SqlParameter("@Role", "agent_job_control_ZENNOLIN"))
                             sqlComm.Parameters.Add(New SqlParameter("@Member", lstMSDB.SelectedValue.ToString))
@@ -219,8 +214,7 @@ Public Class ManageUsers
                             ' ALTER ROLE takes an identifier, not a parameter, so the name is
                             ' bracket-quoted with each ] doubled. For example, DOMAIN\a]b becomes
                             ' [DOMAIN\a]]b].
-                            strSQLFormat = "ALTER ROLE agent_job_control_ZENNOLIN ADD MEMBER [" & lstMSDB.SelectedValue.ToString.Replace("]", "]]") & "];"
-                            strSQL = strSQLFormat
+                            strSQL = "ALTER ROLE agent_job_control_ZENNOLIN ADD MEMBER [" & lstMSDB.SelectedValue.ToString.Replace("]", "]]") & "];"
                             sqlComm.CommandText = strSQL
                         End If
 
@@ -256,7 +250,6 @@ Public Class ManageUsers
         Static intVersion As Integer = 0
 
         Dim strSQL As String
-        Dim strSQLFormat As String
         Dim strConnection As String
 
         With New SqlConnectionStringBuilder
@@ -284,7 +277,7 @@ Public Class ManageUsers
 
                         sqlComm.Connection = sqlConn
 
-                        strSQLFormat = "" & _
+                        strSQL = "" & _
                             "DECLARE @Version VARCHAR(30); " & vbCrLf & _
                             "BEGIN TRY " & vbCrLf & _
                             "	SET @Version = CONVERT(VARCHAR(30), SERVERPROPERTY('ProductVersion')); " & vbCrLf & _
@@ -293,7 +286,6 @@ Public Class ManageUsers
                             "BEGIN CATCH " & vbCrLf & _
                             "	SELECT CONVERT(INT, 0); " & vbCrLf & _
                             "END CATCH "
-                        strSQL = strSQLFormat
 
                         sqlComm.CommandText = strSQL
 
@@ -322,7 +314,6 @@ Public Class ManageUsers
     Private Sub btnRemove_Click(sender As System.Object, e As System.EventArgs) Handles btnRemove.Click
         If lstJC.SelectedItem IsNot Nothing Then
             Dim strSQL As String
-            Dim strSQLFormat As String
             Dim strConnection As String
 
 
@@ -353,15 +344,13 @@ Public Class ManageUsers
                         ' Same version split as btnAdd: sp_droprolemember for version 10 and
                         ' below, ALTER ROLE ... DROP MEMBER from version 11.
                         If GetServerVersion() <= 10 Then
-                            strSQLFormat = "EXEC sp_droprolemember @rolename = @Role, @membername = @Member;"
-                            strSQL = strSQLFormat
+                            strSQL = "EXEC sp_droprolemember @rolename = @Role, @membername = @Member;"
                             sqlComm.CommandText = strSQL
                             sqlComm.Parameters.Add(New SqlParameter("@Role", "agent_job_control_ZENNOLIN"))
                             sqlComm.Parameters.Add(New SqlParameter("@Member", lstJC.SelectedValue.ToString))
                         Else
                             ' The member name is bracket-quoted with ] doubled, as in btnAdd.
-                            strSQLFormat = "ALTER ROLE agent_job_control_ZENNOLIN DROP MEMBER [" & lstJC.SelectedValue.ToString.Replace("]", "]]") & "];"
-                            strSQL = strSQLFormat
+                            strSQL = "ALTER ROLE agent_job_control_ZENNOLIN DROP MEMBER [" & lstJC.SelectedValue.ToString.Replace("]", "]]") & "];"
                             sqlComm.CommandText = strSQL
                         End If
 
