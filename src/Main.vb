@@ -887,31 +887,31 @@ Public Class Main
 
     Public Delegate Sub UpdateJobStatusDelegate(ByVal JobID As Guid)
     ''' <summary>
-    ''' iJobIndex holds the status number from before the refresh. The whole list is refreshed only
-    ''' when the new number differs, and that refresh is also what updates LastOutcome for
-    ''' MonitorProgress once a job finishes.
+    ''' iPreviousStatus holds the status number from before the refresh. The whole list is
+    ''' refreshed only when the new number differs, and that refresh is also what updates
+    ''' LastOutcome for MonitorProgress once a job finishes.
     ''' </summary>
     Public Sub UpdateJobStatus(ByVal JobID As Guid)
         If Me.InvokeRequired Then
             Me.Invoke(New UpdateJobStatusDelegate(AddressOf UpdateJobStatus), {JobID})
 
         Else
-            Dim iValue As Integer = -1
-            Dim iJobIndex As Integer
+            Dim iJobIndex As Integer = -1
+            Dim iPreviousStatus As Integer
             For i As Integer = 0 To JobList.Jobs.Count - 1
                 If JobList.Jobs(i).JobID = JobID Then
-                    iValue = i
+                    iJobIndex = i
                     Exit For
                 End If
             Next
             ' A job that a refresh has taken off the list is no longer shown, so nothing is updated.
-            If iValue = -1 Then Exit Sub
-            iJobIndex = JobList.Jobs(iValue).Status.current_execution_status_enum
+            If iJobIndex = -1 Then Exit Sub
+            iPreviousStatus = JobList.Jobs(iJobIndex).Status.current_execution_status_enum
 
             m.WaitOne()
-            JobList.Jobs(iValue).Status = GetJobStatus(JobID)
+            JobList.Jobs(iJobIndex).Status = GetJobStatus(JobID)
             m.ReleaseMutex()
-            If Not JobList.Jobs(iValue).Status.current_execution_status_enum = iJobIndex Then
+            If Not JobList.Jobs(iJobIndex).Status.current_execution_status_enum = iPreviousStatus Then
                 UpdateAvailableJobsList()
             End If
 
